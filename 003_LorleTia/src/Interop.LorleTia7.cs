@@ -1,0 +1,11 @@
+namespace LorleTia
+{
+    using System.Runtime.InteropServices;
+
+
+    /// <summary>
+    /// Hidden from COM; takes no arguments, so the handler gets no detail on the unlock.
+    /// </summary>
+    [System.Runtime.InteropServices.ComVisible(false)]
+    public delegate void _IWMObjectEvents_OnUnlockEndEventHandler();
+}

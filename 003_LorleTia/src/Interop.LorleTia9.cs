@@ -1,0 +1,11 @@
+namespace LorleTia
+{
+    using System.Runtime.InteropServices;
+
+
+    /// <summary>
+    /// Hidden from COM; takes no arguments, so a handler learns only that the session closed.
+    /// </summary>
+    [System.Runtime.InteropServices.ComVisible(false)]
+    public delegate void _IWMSessionEvents_OnCloseEventHandler();
+}
