@@ -1,0 +1,24 @@
+namespace LorleTia
+{
+    using System.Runtime.InteropServices;
+
+
+    /// <summary>
+    /// Source interface of a document object's events; _IWMObjectEvents_SinkHelper implements it.
+    /// </summary>
+    [InterfaceType(ComInterfaceType.InterfaceIsIDispatch)]
+    [TypeLibType(TypeLibTypeFlags.FHidden)]
+    public interface _IWMObjectEvents
+    {
+        void OnDeleteEnd();
+        void OnSaveEnd();
+        void OnLockEnd();
+        void OnUnlockEnd();
+        void OnSetDirtyEnd();
+        void OnTypeChanged();
+        void OnEventFired(int a, string b, object c);
+        void OnEventFiredEx(int a, string b, object c, ref object d);
+        void OnEventFiredEx64(long a, string b, object c);
+        void OnEventFiredExEx64(long a, string b, object c, ref object d);
+    }
+}
