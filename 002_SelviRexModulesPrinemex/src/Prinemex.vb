@@ -228,7 +228,7 @@ Public Class Prinemex
 
             If oIndexObject Is Nothing Then Return oValues
 
-            If TypeOf oIndexObject Is IEnumerable Then
+            If TypeOf oIndexObject Is IEnumerable AndAlso Not TypeOf oIndexObject Is String Then
                 For Each oValue As Object In DirectCast(oIndexObject, IEnumerable)
                     oValues.Add(CStr(oValue))
                 Next

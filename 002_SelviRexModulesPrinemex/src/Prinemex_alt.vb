@@ -74,6 +74,7 @@ Public Class Prinemex_alt
                 Throw New Exception("Login failed")
             Else
                 CurrentSession = session
+                LoggedInSession = True
                 ' CurrentServer keeps the argument as passed, so it stays Nothing when the server
                 ' name came from the client. The four-argument NewSession does not store the
                 ' resolved name.
@@ -132,6 +133,7 @@ Public Class Prinemex_alt
             ' This overload stores the resolved server in CurrentServer itself, and it returns the
             ' session without switching events or checking aLoggedin.
             Me.CurrentServer = serverName
+            Me.CurrentConnect = connect
             Return session
         Catch ex As Exception
             Logger.Error(ex, "Error while logging in")
@@ -225,6 +227,8 @@ Public Class Prinemex_alt
 
         Try
             session = connect.Login(idnt)
+            ' GetSearchDocuments logs its search sessions in through this connection.
+            CurrentConnect = connect
         Catch ex As Exception
             Logger.Error(ex, "Error while logging in")
             Return Nothing
@@ -322,20 +326,23 @@ Public Class Prinemex_alt
     ''' <remarks></remarks>
     Public Function NewFolder(ByVal folderpath As String)
         Dim folder As String
+        Dim subpath As String = ""
 
         Try
             If (Not TestLoggedInSession()) Then Return False
 
             folderpath = NormalizePath(folderpath)
 
+            ' Each segment is created below the ones before it.
             For Each folder In folderpath.Split("\")
-                If TestFolderExists(folder) = False Then
+                subpath &= folder & "\"
+                If TestFolderExists(subpath) = False Then
 
                     Dim intWMDoc As LorleTia.WMObject
                     Try
                         ' The first segment that cannot be created ends the call with False, and
                         ' segments created before it remain.
-                        intWMDoc = CurrentSession.GetNewWMObjectFS(WMENTITY.ENTITY_FOLDER, folder, WMOBJECTEDITMODE.EDIT_NONE)
+                        intWMDoc = CurrentSession.GetNewWMObjectFS(WMENTITY.ENTITY_FOLDER, subpath, WMOBJECTEDITMODE.EDIT_NONE)
                     Catch ex As Exception
                         Logger.Error(ex)
                         Return False
