@@ -7,7 +7,7 @@ Public Class DatabaseTests
         Using oStore As New TestStore()
             Dim oSql = oStore.Combine("seed.sql")
             File.WriteAllText(oSql, "CREATE TABLE [T] ([NAME] TEXT, [VALUE] TEXT, [N] INTEGER); INSERT INTO [T] VALUES ('a', 'first', 1), ('b', 'second', 2);")
-            Using oServer As New TestSqlServer(oStore, oSql)
+            Using oServer As New TestSqlServer(oStore, TestSqlServer.FreePort(), oSql)
                 Dim oDatabase As New MSSQLServer(oStore.LogConfig, oServer.ConnectionString, 10)
                 Assert.True(oDatabase.DBInitialized)
                 Assert.Equal("second", oDatabase.GetScalarValue("SELECT [VALUE] FROM [T] WHERE NAME = 'b'", 10))

@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Runs the SQL Server stand-in (stubs/SqlServer, built beside the tests) on a free loopback port
+''' Runs the SQL Server stand-in (stubs/SqlServer, built beside the tests) on a loopback port
 ''' with a new SQLite file, after the given SQL files; stopped on Dispose.
 ''' </summary>
 Public Class TestSqlServer
@@ -12,8 +12,8 @@ Public Class TestSqlServer
     Private ReadOnly _Process As Process
     Public ReadOnly Property Port As Integer
 
-    Public Sub New(Folder As TestFolder, ParamArray SqlFiles As String())
-        Port = FreePort()
+    Public Sub New(Folder As TestFolder, Port As Integer, ParamArray SqlFiles As String())
+        Me.Port = Port
         Dim oBin = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)).Parent
         Dim oDll = Path.Combine(oBin.Parent.Parent.Parent.FullName, "stubs", "SqlServer", "bin", oBin.Name, "net10.0", "SqlServerStub.dll")
         Dim oArguments = {oDll, Port.ToString(), Folder.Combine("db.sqlite")}.Concat(SqlFiles).Select(Function(a) """" & a & """")
