@@ -50,9 +50,8 @@ namespace LorleTia
 
         internal Store LoggedIn => aLoggedin ? Store : throw new COMException("The session is not logged in");
 
-        internal bool EventsOn = true;
-
-        public void SwitchEvents(int events, bool on) { _ = LoggedIn; EventsOn = on; }
+        /// <summary>The stand-in fires no events, so there is nothing to switch.</summary>
+        public void SwitchEvents(int events, bool on) => _ = LoggedIn;
 
         public WMObject GetWMObjectByName(WMEntity entity, string name)
         {
