@@ -14,6 +14,15 @@ Public Class TestFolder
         Return IO.Path.Combine({Path}.Concat(Parts).ToArray())
     End Function
 
+    ''' <summary>
+    ''' The build output folder of another project of the repository, in the configuration that the
+    ''' tests were built in (the tests run from SelviRexTests/bin/CONFIGURATION/net48).
+    ''' </summary>
+    Public Shared Function BuildOutput(ProjectFolder As String, Framework As String) As String
+        Dim oBin = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)).Parent
+        Return IO.Path.Combine(oBin.Parent.Parent.Parent.FullName, ProjectFolder, "bin", oBin.Name, Framework)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(Path, True)
     End Sub

@@ -14,8 +14,7 @@ Public Class TestSqlServer
 
     Public Sub New(Folder As TestFolder, Port As Integer, ParamArray SqlFiles As String())
         Me.Port = Port
-        Dim oBin = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)).Parent
-        Dim oDll = Path.Combine(oBin.Parent.Parent.Parent.FullName, "stubs", "SqlServer", "bin", oBin.Name, "net10.0", "SqlServerStub.dll")
+        Dim oDll = Path.Combine(TestFolder.BuildOutput(Path.Combine("stubs", "SqlServer"), "net10.0"), "SqlServerStub.dll")
         Dim oArguments = {oDll, Port.ToString(), Folder.Combine("db.sqlite")}.Concat(SqlFiles).Select(Function(a) """" & a & """")
         _Process = Process.Start(New ProcessStartInfo("dotnet", String.Join(" ", oArguments)) With {.UseShellExecute = False})
         Dim oStarted = Now

@@ -7,8 +7,7 @@ Imports WIDigConsoleApp
 ''' </summary>
 Public Class WIDigTests
 
-    Private Shared ReadOnly ProgramFolder As String = Path.Combine(New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)).Parent.Parent.Parent.Parent.FullName,
-        "004_WIDigConsoleApp", "src", "bin", New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)).Parent.Name, "net48")
+    Private Shared ReadOnly ProgramFolder As String = TestFolder.BuildOutput(Path.Combine("004_WIDigConsoleApp", "src"), "net48")
 
     Private Shared Function StartSqlServer(Store As TestStore) As TestSqlServer
         Dim oRegex = Store.Combine("regex.sql")
