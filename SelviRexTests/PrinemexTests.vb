@@ -94,15 +94,18 @@ Public Class PrinemexTests
     End Sub
 
     <Fact>
-    Public Sub RemoveVectorIndexValue_RemovesEveryOccurrence_AndRefusesAScalarIndex()
+    Public Sub RemoveVectorIndexValue_RemovesOnlyTheValue_FromStringAndIntegerVectors_AndRefusesAScalarIndex()
         Using oStore As New TestStore()
             Dim oPrinemex = oStore.Connect()
             oStore.Import(oPrinemex, "W:\In\a.pdf")
             oPrinemex.SetFileIndex("W:\In\a.pdf", "Tags", New List(Of String) From {"A", "B", "A", "C"}, "Invoice")
+            oPrinemex.SetFileIndex("W:\In\a.pdf", "Numbers", New List(Of String) From {"1", "2", "3"}, "Invoice")
             oPrinemex.SetFileIndex("W:\In\a.pdf", "Title", "T", "Invoice")
 
             Assert.True(oPrinemex.RemoveVectorIndexValue("W:\In\a.pdf", "Tags", "B"))
-            Assert.Equal({"A", "C"}, oPrinemex.GetIndexValue("W:\In\a.pdf", "Tags"))
+            Assert.Equal({"A", "A", "C"}, oPrinemex.GetIndexValue("W:\In\a.pdf", "Tags"))
+            Assert.True(oPrinemex.RemoveVectorIndexValue("W:\In\a.pdf", "Numbers", "2"))
+            Assert.Equal({"1", "3"}, oPrinemex.GetIndexValue("W:\In\a.pdf", "Numbers"))
             Assert.False(oPrinemex.RemoveVectorIndexValue("W:\In\a.pdf", "Title", "T"))
         End Using
     End Sub

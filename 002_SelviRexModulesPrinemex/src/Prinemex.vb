@@ -1082,10 +1082,7 @@ Public Class Prinemex
             End If
 
             Dim oNewVectorValues As New List(Of Object)
-            ' Except works on sets, so it also collapses repeated values and compares elements
-            ' with Equals against a String. Example: {"A","B","A","C"} without "B" becomes
-            ' {"A","C"}. Non-string elements are never removed.
-            oNewVectorValues = DirectCast(oVectorValues, IEnumerable).Cast(Of Object).Except(New List(Of Object) From {ValueToDelete}).ToList
+            oNewVectorValues = DirectCast(oVectorValues, IEnumerable).Cast(Of Object).Where(Function(oValue) CStr(oValue) <> ValueToDelete).ToList
 
             If LockObject(oWMObject, WMObjectEditModeIndexEdit) = False Then
                 _logger.Warn("File {0} could not be locked")
