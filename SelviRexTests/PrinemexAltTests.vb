@@ -57,12 +57,17 @@ Public Class PrinemexAltTests
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"A"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"B"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"A"}))
+            Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Amount", {"12"}))
+            Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Numbers", {"7"}))
+            Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Numbers", {"8"}))
             Assert.False(oAlt.NewIndexFile("W:\In\a.pdf", "Title", {""}))
             Assert.False(oAlt.NewIndexFile("W:\In\missing.pdf", "Title", {"x"}))
 
             Assert.Equal({"1250"}, oAlt.GetValueforIndex("W:\In\a.pdf", "DocNo").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
             Assert.Equal({"A", "B"}, oAlt.GetValueforIndex("W:\In\a.pdf", "Tags").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+            Assert.Contains("Index.Amount=12", oStore.Meta("In", "a.pdf"))
             Assert.Equal(New Object() {"A", "B", "C"}, oAlt.Return_VektorArray(oAlt.GetWMObjectForFile("W:\In\a.pdf"), "Tags", New Object() {"B", "C"}, 4097))
+            Assert.Equal(New Object() {7, 8, 9}, oAlt.Return_VektorArray(oAlt.GetWMObjectForFile("W:\In\a.pdf"), "Numbers", New Object() {"8", "9"}, 4098))
 
             Assert.True(oAlt.REMOVE_VEKTOR_LINK("W:\In\a.pdf", "Tags", "A"))
             Assert.Equal({"B"}, oAlt.GetValueforIndex("W:\In\a.pdf", "Tags").Rows.Cast(Of DataRow).Select(Function(r) r(0)))

@@ -14,7 +14,7 @@ Public Class TestStore
         Directory.CreateDirectory(Combine("store", "files"))
         File.WriteAllLines(Combine("store", "definition.txt"), {
             "server=localhost", "user=" & Environment.UserName, "user=tester", "user=widig", "group=Admins",
-            "index=Title;1", "index=DocNo;2", "index=Booked;5", "index=Tags;4097", "index=Numbers;4098",
+            "index=Title;1", "index=DocNo;2", "index=Booked;5", "index=Tags;4097", "index=Numbers;4098", "index=Amount;8",
             "objecttype=Standard;", "objecttype=Invoice;Title,DocNo,Booked,Tags,Numbers", "objecttype=Contract;Title",
             "choicelist=Colors;red,green,blue"})
         Environment.SetEnvironmentVariable("PRINEMEX_STORE", Combine("store"))

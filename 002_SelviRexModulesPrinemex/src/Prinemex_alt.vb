@@ -493,7 +493,7 @@ Public Class Prinemex_alt
                 If vectorindex = False Then
                     Try
                         If Not newObject.ToString Is Nothing Then
-                            Logger.Info("Now: oWMFile.SetVariableValue(" & indexname & ", " & newObject & ")")
+                            Logger.Info("Now: oWMFile.SetVariableValue(" & indexname & ", " & newObject.ToString & ")")
                             intWMDoc.SetVariableValue(indexname, newObject)
 
                             intWMDoc.Save()
@@ -1046,7 +1046,7 @@ Public Class Prinemex_alt
                     'Required for strong typed variables (e.q.Boolean,..etc.)
                     If Not neueValue Is Nothing Then
                         'Check if the current value alraedy exists inside the array. Add it if it doesn't
-                        If Not intVektorField.Contains(neueValue) Then
+                        If Not intVektorField.Contains(Helpers.ConvertVectorType(vType, CStr(neueValue))) Then
                             ' New values are appended after the existing ones, skipping any that
                             ' Contains already finds. For example, stored {"A","B"} plus {"B","C"}
                             ' gives {"A","B","C"}.
@@ -1071,7 +1071,7 @@ Public Class Prinemex_alt
                             ' intVektorField is Nothing until the first value is added, so the
                             ' first value takes the Else branch and later ones are checked for
                             ' duplicates.
-                            If Not intVektorField.Contains(neueValue) Then
+                            If Not intVektorField.Contains(Helpers.ConvertVectorType(vType, CStr(neueValue))) Then
                                 ReDim Preserve intVektorField(vCount)
                                 intVektorField(vCount) = Helpers.ConvertVectorType(vType, CStr(neueValue))
                                 vCount = vCount + 1
