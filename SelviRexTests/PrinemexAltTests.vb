@@ -83,6 +83,7 @@ Public Class PrinemexAltTests
             oPrinemex.SetFileIndex("W:\In\a.pdf", "DocNo", "42", "Invoice")
             oStore.Import(oPrinemex, "W:\Profiles\Open.wdf", "TargetProgID=WMOSrch.WMIndexSearch" & vbLf & "Index.DocNo=42")
             Dim oAlt As New Prinemex_alt("W", False, False, "localhost")
+            Assert.Null(oAlt.NewSession("localhost", "nobody", "pw", "DOMAIN"))
 
             Dim oFound = oAlt.GetSearchDocuments("\Profiles\Open.wdf", "dwDocID").Rows.Cast(Of DataRow).Single()
             Assert.Equal(1, oFound("DOC_ID"))

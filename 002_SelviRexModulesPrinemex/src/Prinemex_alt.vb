@@ -227,8 +227,6 @@ Public Class Prinemex_alt
 
         Try
             session = connect.Login(idnt)
-            ' GetSearchDocuments logs its search sessions in through this connection.
-            CurrentConnect = connect
         Catch ex As Exception
             Logger.Error(ex, "Error while logging in")
             Return Nothing
@@ -247,6 +245,8 @@ Public Class Prinemex_alt
         ' Login can hand back a session object without a logged-in user, so aLoggedin is checked
         ' before the session is returned.
         If session.aLoggedin = True Then
+            ' GetSearchDocuments logs its search sessions in through this connection.
+            CurrentConnect = connect
             Return session
         Else
 
