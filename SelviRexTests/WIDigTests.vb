@@ -10,9 +10,7 @@ Public Class WIDigTests
     Private Shared ReadOnly ProgramFolder As String = TestFolder.BuildOutput(Path.Combine("004_WIDigConsoleApp", "src"), "net48")
 
     Private Shared Function StartSqlServer(Store As TestStore) As TestSqlServer
-        Dim oRegex = Store.Combine("regex.sql")
-        File.WriteAllText(oRegex, "INSERT INTO [TBDD_FUNCTION_REGEX] VALUES ('WM-INDEXER-INDEX_GROUP', '^(([^=]+)=)(.*)$');")
-        Return New TestSqlServer(Store, 14330, Path.Combine(ProgramFolder, "TBDD_FUNCTION_REGEX.sql"), oRegex)
+        Return New TestSqlServer(Store, 14330, Path.Combine(ProgramFolder, "TBDD_FUNCTION_REGEX.sql"))
     End Function
 
     ''' <summary>
