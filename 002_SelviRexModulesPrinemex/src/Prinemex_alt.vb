@@ -1045,13 +1045,14 @@ Public Class Prinemex_alt
                 For Each neueValue In arrIndexwerte
                     'Required for strong typed variables (e.q.Boolean,..etc.)
                     If Not neueValue Is Nothing Then
+                        Dim convertedValue As Object = Helpers.ConvertVectorType(vType, CStr(neueValue))
                         'Check if the current value alraedy exists inside the array. Add it if it doesn't
-                        If Not intVektorField.Contains(Helpers.ConvertVectorType(vType, CStr(neueValue))) Then
+                        If Not intVektorField.Contains(convertedValue) Then
                             ' New values are appended after the existing ones, skipping any that
                             ' Contains already finds. For example, stored {"A","B"} plus {"B","C"}
                             ' gives {"A","B","C"}.
                             ReDim Preserve intVektorField(vCount)
-                            intVektorField(vCount) = Helpers.ConvertVectorType(vType, CStr(neueValue))
+                            intVektorField(vCount) = convertedValue
                             vCount = vCount + 1
                         Else
                             Logger.Info("Value '" & neueValue.ToString & "' already existing in vectorfield(1)")
@@ -1066,21 +1067,22 @@ Public Class Prinemex_alt
 
                     'Required for strong typed variables (e.q.Boolean,..etc.)
                     If Not neueValue Is Nothing Then
+                        Dim convertedValue As Object = Helpers.ConvertVectorType(vType, CStr(neueValue))
                         'Check if the current value alraedy exists inside the array. Add it if it doesn't
                         If Not intVektorField Is Nothing Then
                             ' intVektorField is Nothing until the first value is added, so the
                             ' first value takes the Else branch and later ones are checked for
                             ' duplicates.
-                            If Not intVektorField.Contains(Helpers.ConvertVectorType(vType, CStr(neueValue))) Then
+                            If Not intVektorField.Contains(convertedValue) Then
                                 ReDim Preserve intVektorField(vCount)
-                                intVektorField(vCount) = Helpers.ConvertVectorType(vType, CStr(neueValue))
+                                intVektorField(vCount) = convertedValue
                                 vCount = vCount + 1
                             Else
                                 Logger.Info("Value '" & neueValue.ToString & "' already existing in vectorfield(2)")
                             End If
                         Else
                             ReDim Preserve intVektorField(vCount)
-                            intVektorField(vCount) = Helpers.ConvertVectorType(vType, CStr(neueValue))
+                            intVektorField(vCount) = convertedValue
                             vCount = vCount + 1
                         End If
                     End If
