@@ -37,6 +37,30 @@ Public Class ConfigTests
     End Sub
 
     <Fact>
+    Public Sub MigrateConfig_KeepsTheBackup_ForARelativeSource_AndAFolderWithALockedFile()
+        Using oFolder As New TestFolder()
+            Directory.CreateDirectory(oFolder.Combine("old", "Profiles"))
+            Directory.CreateDirectory(oFolder.Combine("old", "Locked"))
+            File.WriteAllText(oFolder.Combine("old", "a.xml"), "A")
+            File.WriteAllText(oFolder.Combine("old", "Locked", "b.xml"), "B")
+
+            Dim oCurrentDirectory = Environment.CurrentDirectory
+            Using oLock As New FileStream(oFolder.Combine("old", "Locked", "b.xml"), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                Environment.CurrentDirectory = oFolder.Path
+                Try
+                    Call New ConfigUtils(NewLogConfig(oFolder)).MigrateConfig("old", "new")
+                Finally
+                    Environment.CurrentDirectory = oCurrentDirectory
+                End Try
+            End Using
+
+            Assert.Equal("A", File.ReadAllText(oFolder.Combine("old", "Migrate", "a.xml")))
+            Assert.True(Directory.Exists(oFolder.Combine("old", "Migrate", "Profiles")))
+            Assert.Equal("B", File.ReadAllText(oFolder.Combine("old", "Locked", "b.xml")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MigrateConfig_AbortsWhenTargetExists()
         Using oFolder As New TestFolder()
             Dim oSource = oFolder.Combine("old")

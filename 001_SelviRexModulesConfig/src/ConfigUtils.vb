@@ -107,9 +107,10 @@ Public Class ConfigUtils
 
                 _Logger.Debug("Processing directory [{0}]", gDirectoryInfo.Name)
 
-                ' These are exact string comparisons, so TargetDirectory is skipped only when
-                ' it is passed as the same full path that DirectoryInfo reports.
-                If gDirectoryInfo.FullName = TargetDirectory Or gDirectoryInfo.FullName = gMigrationDirectory Then
+                ' Both sides are compared as full paths without regard to case, so a relative or
+                ' differently cased SourceDirectory or TargetDirectory is still skipped.
+                If String.Equals(gDirectoryInfo.FullName, Path.GetFullPath(TargetDirectory), StringComparison.OrdinalIgnoreCase) Or
+                   String.Equals(gDirectoryInfo.FullName, Path.GetFullPath(gMigrationDirectory), StringComparison.OrdinalIgnoreCase) Then
                     'Directory shall not be copied with MigrateConfig function.
                     'Will be handled seperately.
                     _Logger.Debug("Directory [{0}] should not be copied. Skipping.", gDirectoryInfo.Name)
@@ -119,8 +120,10 @@ Public Class ConfigUtils
                 'Copy directory to new Target directory
                 Dim gNewDirectoryTarget As String = Path.Combine(TargetDirectory, gDirectoryInfo.Name)
                 _Logger.Debug("Copying [{0}] to TargetDirectory..", gDirectoryInfo.Name)
+                Dim gCopied As Boolean = False
                 Try
                     _File.CopyDirectory(gDirectoryInfo.FullName, gNewDirectoryTarget, True)
+                    gCopied = True
                 Catch ex As Exception
                     _Logger.Warn("Could not move directory [{0}] to new path [{1}]", gDirectoryInfo.FullName, gNewDirectoryTarget)
                     _Logger.Error(ex)
@@ -131,15 +134,16 @@ Public Class ConfigUtils
                 Dim gNewDirectoryMigration As String = Path.Combine(gMigrationDirectory, gDirectoryInfo.Name)
                 Try
                     _File.CopyDirectory(gDirectoryInfo.FullName, gNewDirectoryMigration, True)
+                    gCopied = True
                 Catch ex As Exception
                     _Logger.Error(ex)
                     _Logger.Warn("Could not move directory [{0}] to migration directory [{1}]", gDirectoryInfo.FullName, gNewDirectoryMigration)
                 End Try
 
-                'Delete old subdirectory
+                'Delete old subdirectory, only when at least one of the two copies above succeeded
+                If Not gCopied Then Continue For
                 _Logger.Debug("Deleting [{0}]..", gDirectoryInfo.Name)
                 Try
-                    ' This delete runs whether or not the two copies above succeeded.
                     Directory.Delete(gDirectoryInfo.FullName, True)
                 Catch ex As Exception
                     _Logger.Error(ex)
