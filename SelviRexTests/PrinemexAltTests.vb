@@ -44,6 +44,8 @@ Public Class PrinemexAltTests
             Assert.Contains("ObjectType=Invoice", oStore.Meta("A", "B"))
             Assert.False(oAlt.NewObjecttypeForFolder("W:\A\B", "Contract"))
             Assert.False(oAlt.NewObjecttypeForFolder("W:\Missing", "Contract"))
+            Assert.False(oAlt.NewObjecttypeForFolder("W:\A", "Unknown"))
+            Assert.False(oStore.Connect().Session.GetWMObjectByPath(LorleTia.WMEntity.WMEntityFolder, "A").aLocked)
         End Using
     End Sub
 
@@ -54,8 +56,9 @@ Public Class PrinemexAltTests
             Dim oAlt As New Prinemex_alt("W", False, False, "localhost")
             Assert.True(oAlt.TestWMFileExists("W:\In\a.pdf"))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "DocNo", {"1 250"}))
+            Assert.False(oAlt.NewIndexFile("W:\In\a.pdf", "Missing", {"x"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"A"}))
-            Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"B"}))
+            Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"B", "A"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Tags", {"A"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Amount", {"12"}))
             Assert.True(oAlt.NewIndexFile("W:\In\a.pdf", "Numbers", {"7"}))

@@ -45,6 +45,7 @@ Public Class PrinemexTests
             Dim oDocument = oPrinemex.GetFileByPath("W:\Invoices\2024\a.pdf")
             Assert.True(oPrinemex.ExportFile(oDocument, oOut))
             Assert.True(oPrinemex.ExportFile(oDocument, oOut))
+            Assert.False(oPrinemex.Export_WMFile("W:\Invoices\2024\a.pdf", oStore.Combine("missing")))
             Assert.True(oPrinemex.Export_WMFile("W:\Invoices\2024\a.pdf", oOut))
             Assert.True(oPrinemex.Export_WMFile_DocID("W:\Invoices\2024\a.pdf", oOut, 1))
             For Each oName In {"a.pdf", "a_2.pdf", "a_3.pdf", "1.pdf"}
@@ -81,6 +82,7 @@ Public Class PrinemexTests
             Assert.True(oPrinemex.SetFileIndex("W:\In\a.pdf", "DocNo", "42", "Invoice"))
             Assert.True(oPrinemex.SetFileIndex("W:\In\a.pdf", "Title", "Contract of May", "Contract"))
             Assert.True(oPrinemex.SetFileIndex("W:\In\a.pdf", "Tags", New List(Of String) From {"x", "y"}, "Contract"))
+            Assert.False(oPrinemex.SetFileIndex("W:\In\a.pdf", "Numbers", New List(Of String) From {"x"}, "Contract"))
             Assert.True(oPrinemex.SetFileIndex("W:\In\a.pdf", "Numbers", "7", "Contract"))
 
             Assert.Contains("ObjectType=Invoice", oStore.Meta("In", "a.pdf"))
@@ -156,6 +158,7 @@ Public Class PrinemexTests
             Assert.Contains("Archived=True", oStore.Meta("In", "a.pdf"))
             Assert.Contains("PeriodEnd.2=2025-07-15T00:00:00.0000000", oStore.Meta("In", "a.pdf"))
 
+            Assert.False(oPrinemex.NewLifecycle_Period("W:\In\b.pdf", #1/15/2025#, 6, "months"))
             Assert.True(oPrinemex.NewLifecycle_PeriodTEST("W:\In\b.pdf", "2099-01-31"))
             Assert.Contains("Archived=True", oStore.Meta("In", "b.pdf"))
             Assert.Contains("PeriodEnd.2=2099-01-31T00:00:00.0000000", oStore.Meta("In", "b.pdf"))

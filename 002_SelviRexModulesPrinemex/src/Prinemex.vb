@@ -434,6 +434,8 @@ Public Class Prinemex
                 unit = DateInterval.Month
             ElseIf date_unit.ToLower = "y" Or date_unit.ToLower = "year(s)" Then
                 unit = DateInterval.Year
+            Else
+                Throw New ArgumentException(String.Format("Unknown date unit '{0}'", date_unit))
             End If
 
             ' Example: date_period 6 with unit "m" gives dateFrom_value plus six months.
@@ -660,6 +662,7 @@ Public Class Prinemex
             lFileIO.ImportOriginal(True)
             _logger.Debug("Content of file was transferred!")
         Catch ex As Exception
+            lStream.Close()
             If UnlockObject(lWmObject) Then
                 RemoveFile(FilenameTarget)
             End If
@@ -917,7 +920,7 @@ Public Class Prinemex
                                 ' Contains compares each stored string with the new value
                                 ' through Equals, so only String values are found as
                                 ' duplicates. An Integer 5 does not match a stored "5".
-                                If Not oCurrentValue.Contains(wmValue) Then
+                                If oCurrentValue Is Nothing OrElse Not oCurrentValue.Contains(wmValue) Then
                                     _logger.Debug("New Value (" & oValValuesIndex & ") " & wmValue.ToString)
                                     ReDim Preserve oCurrentValue(oValValuesIndex)
                                     oCurrentValue(oValValuesIndex) = wmValue.ToString
@@ -1002,6 +1005,7 @@ Public Class Prinemex
 
             If lObjecttype Is Nothing Then
                 _logger.Warn("Objecttype {0} does not exist!", Objecttype)
+                UnlockObject(lWmFolder)
                 Return False
             End If
 
@@ -1056,9 +1060,10 @@ Public Class Prinemex
     ''' </summary>
     Public Function RemoveVectorIndexValue(ByVal Path As String, ByVal IndexName As String, ByVal ValueToDelete As String) As Boolean
         If Not TestSessionLoggedIn() Then Return False
+        Dim oWMObject As WMObject = Nothing
 
         Try
-            Dim oWMObject As WMObject = GetFileByPath(Path)
+            oWMObject = GetFileByPath(Path)
 
             If oWMObject Is Nothing Then
                 _logger.Warn("Could not find document {0}", Path)
@@ -1097,6 +1102,7 @@ Public Class Prinemex
             Return True
         Catch ex As Exception
             _logger.Error(ex)
+            If oWMObject IsNot Nothing AndAlso oWMObject.aLocked Then UnlockObject(oWMObject)
             Return False
         End Try
     End Function
@@ -1209,6 +1215,7 @@ Public Class Prinemex
             Return True
         Catch ex As Exception
             _logger.Error(ex)
+            UnlockObject(lWmFile)
             Return False
         End Try
 
@@ -1219,6 +1226,7 @@ Public Class Prinemex
     ''' name.ext, name_2.ext, name_3.ext and so on is used.
     ''' </summary>
     Public Function ExportFile(ByVal WMObject As WMObject, ByVal ExportPath As String) As Boolean
+        Dim lWMStream As WMStream = Nothing
         Try
             Dim lWMObject As IWMObject6 = WMObject
             Dim lFileName As String = lWMObject.aName
@@ -1243,7 +1251,7 @@ Public Class Prinemex
 
             _logger.Debug("File will be exported to {0}", lExportFilename)
             _logger.Debug("Opening file stream..")
-            Dim lWMStream As WMStream = lWMObject.OpenStream("BinaryObject", 1)
+            lWMStream = lWMObject.OpenStream("BinaryObject", 1)
 
             Dim lFileIO As WMFileIO = New WMFileIO With {
                 .aWMStreamEx = lWMStream,
@@ -1261,6 +1269,7 @@ Public Class Prinemex
             Return True
         Catch ex As Exception
             _logger.Error(ex)
+            If lWMStream IsNot Nothing Then lWMStream.Close()
             Return False
         End Try
     End Function
@@ -1284,10 +1293,12 @@ Public Class Prinemex
     ''' not overwritten.
     ''' </summary>
     Public Function Export_WMFile(ByVal WMPath As String, ByVal Exportpath As String)
+        Dim oWMObject As WMObject = Nothing
+        Dim oRead As Object = Nothing
         Try
 
             If Not Exportpath.EndsWith("\") Then Exportpath &= "\"
-            Dim oWMObject As WMObject = GetFileByPath(WMPath)
+            oWMObject = GetFileByPath(WMPath)
 
             _logger.Debug("(Export_WMFile)Working on file: " & oWMObject.aName)
 
@@ -1303,7 +1314,7 @@ Public Class Prinemex
                 Return False
             End Try
 
-            Dim oRead As Object = CObj(oWMObject).OpenStream("BinaryObject", WMObjectStreamOpenModeReadWrite)
+            oRead = CObj(oWMObject).OpenStream("BinaryObject", WMObjectStreamOpenModeReadWrite)
 
             Dim oVersion As Integer = 2
             Dim oFilename As String = oWMObject.aName.Substring(0, oWMObject.aName.LastIndexOf("."))
@@ -1328,6 +1339,8 @@ Public Class Prinemex
             Return True
         Catch ex As Exception
             _logger.Error(ex)
+            If oRead IsNot Nothing Then oRead.Close()
+            If oWMObject IsNot Nothing AndAlso oWMObject.aLocked Then UnlockObject(oWMObject)
             Return False
         End Try
 
@@ -1399,6 +1412,7 @@ Public Class Prinemex
             End While
 
             If oWMStreamIsAvailable Then
+                oRead.Close()
                 Return False
             End If
 

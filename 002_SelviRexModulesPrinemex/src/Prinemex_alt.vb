@@ -309,9 +309,9 @@ Public Class Prinemex_alt
         Dim ret As String = path
 
         ' Strips the drive prefix by position: with DriveLetter "W", "w:\Archive\a.pdf" becomes
-        ' "\Archive\a.pdf". Paths that already start with "\" come back unchanged. A one-character
-        ' path equal to the letter makes Substring(2) throw.
-        If (Not path.StartsWith("\") And path.ToUpper.StartsWith(DriveLetter.ToUpper)) Then
+        ' "\Archive\a.pdf". Paths that already start with "\", and paths without the letter and
+        ' its colon in front, come back unchanged.
+        If (Not path.StartsWith("\") And path.ToUpper.StartsWith(DriveLetter.ToUpper & ":")) Then
             ret = path.Substring(2)
         End If
 
@@ -410,6 +410,7 @@ Public Class Prinemex_alt
                 prinemexIndex = CurrentSession.GetWMObjectByName(WMENTITY.ENTITY_INDEX, indexname).GetVariableValue("dwAttrType")
             Catch ex As Exception
                 Logger.Error(ex)
+                intWMDoc.unlock()
                 Return False
             End Try
 
@@ -519,26 +520,31 @@ Public Class Prinemex_alt
                 Dim noval As Integer = aValues.Length
                 Dim intVektorValues() As Object
 
-                ' Only a one-element aValues is written to a vector index, and that value is
-                ' merged with the values already stored rather than replacing them.
+                ' The values of aValues are merged with the values already stored rather than
+                ' replacing them.
                 If (noval = 1) Then
                     Logger.Info("Vectorfield will be filled with ONE VALUE!")
                     ReDim intVektorValues(0)
 
                     intVektorValues(0) = Helpers.ConvertVectorType(prinemexIndex, formattedValue)
                     Logger.Info("Converted Value: " & intVektorValues(0).ToString)
+                Else
+                    intVektorValues = aValues
+                End If
 
-                    ' Return_VektorArray yields the stored values followed by the new one if it is
-                    ' not already present, or Nothing on failure, in which case nothing is
-                    ' written.
-                    Dim intVektorFieldValues() As Object = Return_VektorArray(intWMDoc, indexname, intVektorValues, prinemexIndex)
-                    If Not intVektorFieldValues Is Nothing Then
-                        ReDim intVektorValues(intVektorFieldValues.Length - 1)
-                        Array.Copy(intVektorFieldValues, intVektorValues, intVektorFieldValues.Length)
-                        intWMDoc.SetVariableValue(indexname, intVektorValues)
-                        Logger.Info("Vectorindex has been written!")
-                        intWMDoc.Save()
-                    End If
+                ' Return_VektorArray yields the stored values followed by the new ones that are
+                ' not already present, or Nothing on failure, in which case nothing is written
+                ' and False is returned.
+                Dim intVektorFieldValues() As Object = Return_VektorArray(intWMDoc, indexname, intVektorValues, prinemexIndex)
+                If Not intVektorFieldValues Is Nothing Then
+                    ReDim intVektorValues(intVektorFieldValues.Length - 1)
+                    Array.Copy(intVektorFieldValues, intVektorValues, intVektorFieldValues.Length)
+                    intWMDoc.SetVariableValue(indexname, intVektorValues)
+                    Logger.Info("Vectorindex has been written!")
+                    intWMDoc.Save()
+                Else
+                    intWMDoc.unlock()
+                    Return False
                 End If
             End If
 
@@ -582,6 +588,7 @@ Public Class Prinemex_alt
     ''' <returns>True if the object type was set successfully, false if an error occured</returns>
     ''' <remarks></remarks>
     Public Function NewObjecttypeForFolder(ByVal folderpath As String, ByVal folderObjecttype As String) As Boolean
+        Dim myfolder As LorleTia.WMObject = Nothing
 
         Try
             If (Not TestLoggedInSession()) Then Return False
@@ -594,7 +601,7 @@ Public Class Prinemex_alt
             If TestFolderExists(folderpath) = True Then
 
                 'Get folder from prinemex by path if it exists
-                Dim myfolder As LorleTia.WMObject = CurrentSession.GetWMObjectByPath(WMENTITY.ENTITY_FOLDER, folderpath)
+                myfolder = CurrentSession.GetWMObjectByPath(WMENTITY.ENTITY_FOLDER, folderpath)
 
                 'Check if we can aquire a lock for the prinemex object
                 Try
@@ -619,9 +626,10 @@ Public Class Prinemex_alt
 
                 'Save changes
                 Try
-                    ' A failed Save returns False without logging.
+                    ' A failed Save unlocks the folder and returns False without logging.
                     myfolder.Save()
                 Catch ex As Exception
+                    myfolder.unlock()
                     Return False
                 End Try
 
@@ -638,6 +646,7 @@ Public Class Prinemex_alt
 
         Catch ex As Exception
             Logger.Error(ex)
+            If Not IsNothing(myfolder) AndAlso myfolder.aLocked Then myfolder.unlock()
             Return False
         End Try
 
@@ -961,7 +970,7 @@ Public Class Prinemex_alt
         ' Strips the drive prefix the same way NormalizePath does.
         Try
             'VektorfeldIndizes
-            If (Not WMFile.StartsWith("\") And WMFile.ToUpper.StartsWith(DriveLetter.ToUpper)) Then
+            If (Not WMFile.StartsWith("\") And WMFile.ToUpper.StartsWith(DriveLetter.ToUpper & ":")) Then
                 WMFile = WMFile.Substring(2)
             End If
 
@@ -1307,12 +1316,13 @@ Public Class Prinemex_alt
     ''' <remarks></remarks>
     Public Function REMOVE_VEKTOR_LINK(ByVal WMPath As String, ByVal vktIndexName As String,
                                        ByVal deleteValue As String)
+        Dim oWMDocument As LorleTia.WMObject = Nothing
         Try
             Logger.Info("Removing Value '" & deleteValue & "' of Index '" & vktIndexName & "' " & WMPath)
 
 
             'get prinemex object of the file
-            Dim oWMDocument As LorleTia.WMObject = GetWMObjectForFile(WMPath)
+            oWMDocument = GetWMObjectForFile(WMPath)
 
             If IsNothing(oWMDocument) Then
                 Logger.Warn("Exit from REMOVE_VEKTOR_LINK...")
@@ -1401,6 +1411,7 @@ Public Class Prinemex_alt
 
         Catch ex As Exception
             Logger.Error(ex)
+            If Not IsNothing(oWMDocument) AndAlso oWMDocument.aLocked Then oWMDocument.unlock()
             Return False
         End Try
 

@@ -72,7 +72,14 @@ namespace LorleTia
 
         public string aPath => IsStored ? _store.ServerPath(_key) : throw new COMException("Only documents and folders have a path");
 
-        public bool aLocked { get; internal set; }
+        /// <summary>Locks are the server's: every object of the same document or folder sees them.</summary>
+        static readonly HashSet<string> Locks = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+
+        public bool aLocked
+        {
+            get => Locks.Contains(_key);
+            internal set { if (value) Locks.Add(_key); else Locks.Remove(_key); }
+        }
 
         public int aPart => Stored.Versions.Count > 0 ? PartVersioned : 0;
 
@@ -136,9 +143,12 @@ namespace LorleTia
             throw new COMException($"No relation {name}");
         }
 
-        public void LockFor(int editMode) => aLocked = true;
+        public void LockFor(int editMode) => @lock();
 
-        public void @lock() => aLocked = true;
+        public void @lock()
+        {
+            if (!Locks.Add(_key)) throw new COMException($"{aName} is locked");
+        }
 
         public void unlock() => aLocked = false;
 
@@ -160,6 +170,7 @@ namespace LorleTia
                 File.Delete(_key);
             }
             File.Delete(_key + ".wmmeta");
+            aLocked = false;
         }
 
         /// <summary>Mode 1 reads, mode 2 reads and writes the content.</summary>
