@@ -1,4 +1,5 @@
 Imports System.Diagnostics
+Imports SelviRex.Modules.Database
 Imports WIDigConsoleApp
 
 ''' <summary>
@@ -76,6 +77,14 @@ Public Class WIDigTests
             Assert.Contains("###Error in StreamIndexFile!####", oResult.Output)
             Assert.Contains("Transmitted index with name [Unknown] is not existing", File.ReadAllText(oStore.Combine("data", "SelviRex", "WIDigCons", "Log", "WIDigCons.log")))
             Assert.False(File.Exists(oStore.StoreFile("In", "a.pdf")))
+
+            Assert.Equal(0, Run(oStore, "-Mode@IMPV", "-Source@" & oSource, "-Target@W:\In\b.pdf", "-index@DocNo=1").ExitCode)
+            Assert.False(File.Exists(oStore.StoreFile("In", "b.pdf")))
+
+            oStore.Import(oStore.Connect(), "W:\In\c.pdf", "old")
+            Call New MSSQLServer(oStore.LogConfig, oServer.ConnectionString, 10).GetScalarValue("DELETE FROM [TBDD_FUNCTION_REGEX]", 10)
+            Assert.Equal(0, Run(oStore, "-Mode@IMPO", "-Source@" & oSource, "-Target@W:\In\c.pdf", "-WMOT@Invoice", "-index@DocNo=1").ExitCode)
+            Assert.Equal("old", File.ReadAllText(oStore.StoreFile("In", "c.pdf")))
         End Using
     End Sub
 

@@ -38,10 +38,8 @@ Module Module1
 
             If Connect2Prinemex(upw) = True Then
                 Console.WriteLine("Prinemex initialized!")
-                If InitDatabase() = True Then
+                If InitDatabase() = True AndAlso Load_DB_DAta() = True Then
 
-
-                    Load_DB_DAta()
 
                     If ParseArgs(args) = True Then
                         Console.WriteLine("Parsed all arguments!")
@@ -63,6 +61,7 @@ Module Module1
                         Console.WriteLine("####################")
                         ' Waits for a key press, so a caller with no console input blocks here.
                         Console.ReadKey()
+                        Return 0
                     End If
                 Else
                     oErrorMessage = "Could not initialize DB"
@@ -72,7 +71,7 @@ Module Module1
 
             End If
 
-            ' oErrorImport starts as True. Every path that never reaches a successful
+            ' oErrorImport starts as True. Every other path that never reaches a successful
             ' StreamIndexFile therefore ends here with 0, even when oErrorParse stays False.
             If oErrorParse Or oErrorImport Then
                 Console.WriteLine(oErrorMessage)
@@ -126,8 +125,10 @@ Module Module1
 
             oRegExArg = _database.GetScalarValue(sql, 120)
 
-            If oRegExArg.Length = 0 Then oRegExArg = 0
+            ' No row gives Nothing, whose Length throws; an empty pattern fails as well.
+            If oRegExArg.Length = 0 Then Return False
 
+            Return True
         Catch ex As Exception
             LOGGER.Error(ex)
             Return False
@@ -405,7 +406,9 @@ Module Module1
             Return _returnValue
         Catch ex As Exception
             LOGGER.Warn(String.Format("Error while indexing: {0}", ex.Message))
-            ' Returns Nothing, which Main treats as failure.
+            ' A file imported by this run is removed again, as on the other indexing errors. Returns
+            ' Nothing, which Main treats as failure.
+            If oMode <> "NI" Then PRINEMEX.RemoveFile(oTargetPath)
             Exit Function
         End Try
 
