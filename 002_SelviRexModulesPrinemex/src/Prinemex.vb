@@ -1351,6 +1351,7 @@ Public Class Prinemex
     ''' WMPath. WMPath must contain a dot, or the Substring throws and the method returns False.
     ''' </summary>
     Public Function Export_WMFile_DocID(ByVal WMPath As String, ByVal Exportpath As String, ByVal DocId As Integer)
+        Dim oRead As Object = Nothing
         Try
 
             If Not Exportpath.EndsWith("\") Then Exportpath &= "\"
@@ -1376,7 +1377,7 @@ Public Class Prinemex
             Dim fileIO As WMFileIO = New WMFileIO()
             _logger.Debug("(Export_WMFile_DocID)ExportFileIO created...")
 
-            Dim oRead As Object = CObj(oWMObject).OpenStream("BinaryObject", 1)
+            oRead = CObj(oWMObject).OpenStream("BinaryObject", 1)
 
             Dim oVersion As Integer = 2
 
@@ -1423,6 +1424,7 @@ Public Class Prinemex
         Catch ex As Exception
             _logger.Error(ex)
             _logger.Info("Unexpected error in Export_WMFile: " & ex.Message)
+            If oRead IsNot Nothing Then oRead.Close()
             Return False
         End Try
 
