@@ -8,7 +8,7 @@ Imports WIDigConsoleApp
 ''' </summary>
 Public Class WIDigTests
 
-    Private Shared ReadOnly ProgramFolder As String = TestFolder.BuildOutput(Path.Combine("004_WIDigConsoleApp", "src"), "net48")
+    Private Shared ReadOnly ProgramFolder As String = TestFolder.BuildOutput(Path.Combine("WIDigConsoleApp", "src"), "net48")
 
     Private Shared Function StartSqlServer(Store As TestStore) As TestSqlServer
         Return New TestSqlServer(Store, 14330, Path.Combine(ProgramFolder, "TBDD_FUNCTION_REGEX.sql"))
