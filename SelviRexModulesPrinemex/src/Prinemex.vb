@@ -184,8 +184,7 @@ Public Class Prinemex
         pPath = GetNormalizedPath(pPath)
 
         Try
-            Dim oWMObject As WMObject = Session.GetWMObjectByPath(WMEntityDocument, pPath)
-            Return oWMObject
+            Return Session.GetWMObjectByPath(WMEntityDocument, pPath)
         Catch ex As Exception
             _logger.Error(ex)
             Return Nothing
@@ -251,7 +250,6 @@ Public Class Prinemex
         If Not TestSessionLoggedIn() Then Return Nothing
         Dim lList As New List(Of String)
         Try
-            Dim lSession As IWMSession2 = Session
             Dim lWMObjectType As WMObject = Session.GetWMObjectByName(WMEntityObjectType, ObjectTypeName)
             Dim lObjAttrRel As WMObjectRelation = lWMObjectType.GetWMObjectRelationByName("TypeAttributes")
 
@@ -279,7 +277,6 @@ Public Class Prinemex
         Dim lObjectType As IWMObject6
         Dim lNumber As Integer = 0
         Try
-            Dim lSession As IWMSession2 = Session
             lObjectType = Session.GetWMObjectByName(WMEntityObjectType, ObjectTypeName)
 
             If SystemIndicies Then
@@ -558,12 +555,12 @@ Public Class Prinemex
             For Each oPart As String In oSplitPath
                 ' An empty pExtension matches the first segment, so nothing is created and
                 ' True is returned.
-                If oPart.ToString.EndsWith(pExtension) Then Exit For
+                If oPart.EndsWith(pExtension) Then Exit For
 
                 oCurrentPath = System.IO.Path.Combine(oCurrentPath, oPart)
 
                 If Not TestFolderExists(oCurrentPath) Then
-                    Dim oWMObject As WMObject = Session.GetNewWMObjectFS(WMEntity.WMEntityFolder, oCurrentPath, 0)
+                    Session.GetNewWMObjectFS(WMEntity.WMEntityFolder, oCurrentPath, 0)
                     _logger.Info(String.Format("new Folder [{0}] has been created!", oCurrentPath))
                 End If
             Next
@@ -1086,8 +1083,7 @@ Public Class Prinemex
                 Return False
             End If
 
-            Dim oNewVectorValues As New List(Of Object)
-            oNewVectorValues = DirectCast(oVectorValues, IEnumerable).Cast(Of Object).Where(Function(oValue) CStr(oValue) <> ValueToDelete).ToList
+            Dim oNewVectorValues As List(Of Object) = DirectCast(oVectorValues, IEnumerable).Cast(Of Object).Where(Function(oValue) CStr(oValue) <> ValueToDelete).ToList
 
             If LockObject(oWMObject, WMObjectEditModeIndexEdit) = False Then
                 _logger.Warn("File {0} could not be locked")
@@ -1196,12 +1192,10 @@ Public Class Prinemex
 
         Try
             Dim oIndexType As Integer = GetIndexType(IndexName)
-            Dim oValues As New List(Of String)
             Dim oWMValues = New Object(Values.Count - 1) {}
 
             For iNumIndex As Integer = 0 To Values.Count - 1
-                Dim oWMValue As Object = Helpers.ConvertIndexValue(oIndexType, Values(iNumIndex))
-                oWMValues(iNumIndex) = oWMValue
+                oWMValues(iNumIndex) = Helpers.ConvertIndexValue(oIndexType, Values(iNumIndex))
             Next
 
             lWmFile.SetVariableValue(IndexName, oWMValues)
@@ -1523,8 +1517,7 @@ Public Class Prinemex
 
     Private Function GetObjectTypes() As WMObjects
         Try
-            Dim oWMObjects As WMObjects = Session.GetWMObjectTypes(WMEntityDocument)
-            Return oWMObjects
+            Return Session.GetWMObjectTypes(WMEntityDocument)
         Catch ex As Exception
             _logger.Error(ex)
             Return Nothing
@@ -1543,8 +1536,7 @@ Public Class Prinemex
         End If
 
         Try
-            Dim oWMObject As WMObject = Session.GetWMObjectByName(ObjectType, ObjectName)
-            Return oWMObject
+            Return Session.GetWMObjectByName(ObjectType, ObjectName)
         Catch ex As Exception
             _logger.Error(ex)
             Return Nothing
@@ -1560,8 +1552,7 @@ Public Class Prinemex
         End If
 
         Try
-            Dim oWMObject As WMObject = Session.GetWMObjectByPath(ObjectType, ObjectName)
-            Return oWMObject
+            Return Session.GetWMObjectByPath(ObjectType, ObjectName)
         Catch ex As Exception
             _logger.Error(ex)
             Return Nothing
@@ -1592,9 +1583,7 @@ Public Class Prinemex
         Try
             Const wmReserved1 As Integer = 0
             Const wmReserved2 As Integer = 0
-            Dim result = Session.WMObjectExists(ObjectType, ObjectName, wmReserved1, wmReserved2)
-
-            Return result
+            Return Session.WMObjectExists(ObjectType, ObjectName, wmReserved1, wmReserved2)
 
         Catch ex As Exception
             _logger.Error(ex, "Error while checking existence of WMObject {0} of type {1}", ObjectName, ObjectType.ToString)
