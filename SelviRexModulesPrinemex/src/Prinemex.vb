@@ -383,7 +383,7 @@ Public Class Prinemex
 
         Try
             ' If this fails, the session just created is dropped and Nothing is returned.
-            lSession.SwitchEvents(1, False)
+            lSession.SwitchEvents(Constants.WMCOMEvent.ALL, False)
         Catch ex As Exception
             _logger.Error(ex, "Could not SwitchEvents")
             Return Nothing
@@ -560,7 +560,7 @@ Public Class Prinemex
                 oCurrentPath = System.IO.Path.Combine(oCurrentPath, oPart)
 
                 If Not TestFolderExists(oCurrentPath) Then
-                    Session.GetNewWMObjectFS(WMEntity.WMEntityFolder, oCurrentPath, 0)
+                    Session.GetNewWMObjectFS(WMEntity.WMEntityFolder, oCurrentPath, WMObjectEditMode.WMOEM_NONE)
                     _logger.Info(String.Format("new Folder [{0}] has been created!", oCurrentPath))
                 End If
             Next
@@ -609,7 +609,7 @@ Public Class Prinemex
 
         ' This call sits outside a Try, so an error here reaches the caller instead of
         ' returning False.
-        Session.SwitchEvents(1, False)
+        Session.SwitchEvents(Constants.WMCOMEvent.ALL, False)
 
         Try
             _logger.Debug("Creating WMObject for file {0}", FilenameTarget)
