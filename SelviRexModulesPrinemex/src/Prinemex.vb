@@ -869,18 +869,18 @@ Public Class Prinemex
             Dim oValValuesIndex As Integer = 0
             Dim oCurrentValue As Object() = Nothing
 
-            Dim isObject As Object = PrinemexObject.GetVariableValue(IndexName)
+            Dim oStoredValues As Object = PrinemexObject.GetVariableValue(IndexName)
 
-            If Not isObject Is Nothing Then
+            If Not oStoredValues Is Nothing Then
 
                 ' Existing values are merged only when the index returns an Object array,
                 ' whose type name contains "System.Object".
-                If isObject.GetType.ToString.Contains("System.Object") Then
+                If oStoredValues.GetType.ToString.Contains("System.Object") Then
                     If CheckDuplikat = False Then
                         'mehrere Werte vorhanden, jedoch keine Duplikate prüfen
                         'All archivied values will be kept even they are doublets
                         'This is ok when even the wmValues are multiple - so doublets can be clearly assigned
-                        For Each Item In isObject
+                        For Each Item In oStoredValues
                             ReDim Preserve oCurrentValue(oValValuesIndex)
                             oCurrentValue(oValValuesIndex) = Item.ToString
                             oValValuesIndex += 1
@@ -902,7 +902,7 @@ Public Class Prinemex
                         ' are checked against them. Example: existing {"A","B"} and new {"B",
                         ' Nothing, "C"} give {"A","B","C"} with the check, and
                         ' {"A","B","B","C"} without it.
-                        For Each Item In isObject
+                        For Each Item In oStoredValues
                             If Not IsNothing(Item) Then
                                 ReDim Preserve oCurrentValue(oValValuesIndex)
                                 oCurrentValue(oValValuesIndex) = Item.ToString
@@ -1389,7 +1389,7 @@ Public Class Prinemex
             fileIO.ExportOriginal(True)
 
             Dim i As Integer = 0
-            Dim oWMStreamIsAvailable As Boolean = False
+            Dim oWMStreamTimedOut As Boolean = False
 
             ' Waits by spinning for up to 30000 checks with no delay, so how long it waits
             ' depends on machine speed. The flag is set on timeout, and the method then
@@ -1400,13 +1400,13 @@ Public Class Prinemex
 
                 If i = 30000 Then
                     _logger.Warn($"WMStream took too long...Check the file [{WMPath}]")
-                    oWMStreamIsAvailable = True
+                    oWMStreamTimedOut = True
                     Exit While
                 End If
 
             End While
 
-            If oWMStreamIsAvailable Then
+            If oWMStreamTimedOut Then
                 oRead.Close()
                 Return False
             End If
