@@ -267,8 +267,7 @@ Public Class Prinemex_alt
     Private Function GetObjectTypes() As WMObjects
         Try
             ' Only object types of the document entity are loaded.
-            Dim objTypes As LorleTia.WMObjects = CurrentSession.GetWMObjectTypes(WMEntity.ENTITY_DOCUMENT)
-            Return objTypes
+            Return CurrentSession.GetWMObjectTypes(WMEntity.ENTITY_DOCUMENT)
         Catch ex As Exception
             Logger.Error(ex)
             Return Nothing
@@ -338,11 +337,10 @@ Public Class Prinemex_alt
                 subpath &= folder & "\"
                 If TestFolderExists(subpath) = False Then
 
-                    Dim intWMDoc As LorleTia.WMObject
                     Try
                         ' The first segment that cannot be created ends the call with False, and
                         ' segments created before it remain.
-                        intWMDoc = CurrentSession.GetNewWMObjectFS(WMENTITY.ENTITY_FOLDER, subpath, WMOBJECTEDITMODE.EDIT_NONE)
+                        CurrentSession.GetNewWMObjectFS(WMENTITY.ENTITY_FOLDER, subpath, WMOBJECTEDITMODE.EDIT_NONE)
                     Catch ex As Exception
                         Logger.Error(ex)
                         Return False
@@ -416,9 +414,8 @@ Public Class Prinemex_alt
 
 
             'Prepare the variables used inside the loop
-            Dim s As Integer = 0
             ' Scalar index types use only aValues(0); any further elements are ignored.
-            formattedValue = aValues(s)
+            formattedValue = aValues(0)
             newObject = Nothing
             vectorindex = False
 
@@ -433,18 +430,17 @@ Public Class Prinemex_alt
                 Case 2
                     ' Spaces are removed before conversion, so "1 250" becomes 1250. CInt then
                     ' throws on anything non-numeric, and the outer Catch turns that into False.
-                    formattedValue = formattedValue.ToString.Replace(" ", "")
-                    formattedValue = formattedValue.ToString.Replace(" ", "")
+                    formattedValue = formattedValue.Replace(" ", "")
                     newObject = CInt(formattedValue)
 
                 Case 3
                     ' CDbl parses with the current culture, so the decimal separator of the input
                     ' must match it.
-                    formattedValue = formattedValue.ToString.Replace(" ", "")
+                    formattedValue = formattedValue.Replace(" ", "")
                     newObject = CDbl(formattedValue)
 
                 Case 6
-                    formattedValue = formattedValue.ToString.Replace(" ", "")
+                    formattedValue = formattedValue.Replace(" ", "")
                     newObject = CDbl(formattedValue)
 
                 Case 4
@@ -459,8 +455,7 @@ Public Class Prinemex_alt
                 Case 8
                     ' CurrencyWrapper makes COM interop pass the Decimal as a currency variant
                     ' instead of a plain decimal.
-                    Dim cur As New CurrencyWrapper(CDec(formattedValue))
-                    newObject = cur
+                    newObject = New CurrencyWrapper(CDec(formattedValue))
 
                 Case 9
                     newObject = newObject
@@ -547,8 +542,6 @@ Public Class Prinemex_alt
                     Return False
                 End If
             End If
-
-            s = s + 1
 
             ' Unlock comes after Save, so the written value is persisted while the lock is still
             ' held.
@@ -1121,10 +1114,8 @@ Public Class Prinemex_alt
 
             WMPath = NormalizePath(WMPath)
 
-            Dim myFile As LorleTia.WMObject
             Try
-                myFile = CurrentSession.GetWMObjectByPath(WMENTITY.ENTITY_DOCUMENT, WMPath)
-                Return myFile
+                Return CurrentSession.GetWMObjectByPath(WMENTITY.ENTITY_DOCUMENT, WMPath)
             Catch ex As Exception
                 Logger.Warn("Could not create WMObject for file '" & WMPath & "': " & ex.Message)
                 Return Nothing
@@ -1148,12 +1139,10 @@ Public Class Prinemex_alt
 
             folderpath = NormalizePath(folderpath)
 
-            Dim fExists
             Try
                 ' The server's answer is returned as an untyped Object; both a failed lookup and a
                 ' missing session give False.
-                fExists = CurrentSession.WMObjectExists(WMENTITY.ENTITY_FOLDER, folderpath, 0, 0)
-                Return fExists
+                Return CurrentSession.WMObjectExists(WMENTITY.ENTITY_FOLDER, folderpath, 0, 0)
 
             Catch ex As Exception
                 Logger.Error(ex)
