@@ -424,46 +424,40 @@ Public Class Prinemex_alt
 
             Select Case prinemexIndex
 
-                Case 1
+                Case Prinemex.WMObjectVariableValueTypeString
                     newObject = formattedValue
 
-                Case 2
+                Case Prinemex.WMObjectVariableValueTypeInteger
                     ' Spaces are removed before conversion, so "1 250" becomes 1250. CInt then
                     ' throws on anything non-numeric, and the outer Catch turns that into False.
                     formattedValue = formattedValue.Replace(" ", "")
                     newObject = CInt(formattedValue)
 
-                Case 3
+                Case Prinemex.WMObjectVariableValueTypeFloat
                     ' CDbl parses with the current culture, so the decimal separator of the input
                     ' must match it.
                     formattedValue = formattedValue.Replace(" ", "")
                     newObject = CDbl(formattedValue)
 
-                Case 6
+                Case Prinemex.WMObjectVariableValueTypeFixedPoint
                     formattedValue = formattedValue.Replace(" ", "")
                     newObject = CDbl(formattedValue)
 
-                Case 4
+                Case Prinemex.WMObjectVariableValueTypeBoolean
                     newObject = CBool(formattedValue)
 
-                Case 5
+                Case Prinemex.WMObjectVariableValueTypeDate
                     newObject = formattedValue
 
-                Case 9
+                Case Prinemex.WMObjectVariableValueTypeTime
                     newObject = CDbl(formattedValue)
 
-                Case 8
+                Case Prinemex.WMObjectVariableValueTypeCurrency
                     ' CurrencyWrapper makes COM interop pass the Decimal as a currency variant
                     ' instead of a plain decimal.
                     newObject = New CurrencyWrapper(CDec(formattedValue))
 
-                Case 9
-                    newObject = newObject
-
-                Case 3
-                    newObject = formattedValue
-
-                Case 10
+                Case Prinemex.WMObjectVariableValueTypeVariant
                     newObject = formattedValue
 
                 Case INDEX_TYPE_FULLTEXT
