@@ -949,10 +949,10 @@ Public Class Prinemex_alt
     ''' <returns>The value for the given file and index</returns>
     ''' <remarks></remarks>
     Public Function GetValueforIndex(ByVal WMFile As String, ByVal NameIndex As String) As DataTable
-        Dim dt_retrurnValues = New DataTable
-        dt_retrurnValues.Columns.Add("RESULT", GetType(String))
+        Dim dt_returnValues = New DataTable
+        dt_returnValues.Columns.Add("RESULT", GetType(String))
 
-        If Not (TestLoggedInSession()) Then Return dt_retrurnValues
+        If Not (TestLoggedInSession()) Then Return dt_returnValues
 
         ' Strips the drive prefix the same way NormalizePath does.
         Try
@@ -966,7 +966,7 @@ Public Class Prinemex_alt
                 oWMFile = CurrentSession.GetWMObjectByPath(LorleTia.WMEntity.ENTITY_DOCUMENT, WMFile)
             Catch ex As Exception
                 Logger.Error(ex)
-                Return dt_retrurnValues
+                Return dt_returnValues
             End Try
 
             Dim oIndexVal = oWMFile.GetVariableValue(NameIndex)
@@ -983,20 +983,20 @@ Public Class Prinemex_alt
                 Dim key As String
 
                 For Each key In CType(oIndexVal, IEnumerable)
-                    dt_retrurnValues.Rows.Add(key)
+                    dt_returnValues.Rows.Add(key)
                 Next
 
-                dt_retrurnValues.AcceptChanges()
+                dt_returnValues.AcceptChanges()
             Else
-                dt_retrurnValues.Rows.Add(oIndexVal)
+                dt_returnValues.Rows.Add(oIndexVal)
             End If
 
 
-            Return dt_retrurnValues
+            Return dt_returnValues
 
         Catch ex As Exception
             Logger.Error(ex)
-            Return dt_retrurnValues
+            Return dt_returnValues
         End Try
 
     End Function
@@ -1326,7 +1326,7 @@ Public Class Prinemex_alt
                 If vktObject.GetType.ToString.Contains("System.Object") Then
                     'Get the indextype. Will be used to fill the value correctly depending on the indextype
                     Dim prinemexIndex As Object = CurrentSession.GetWMObjectByName(WMENTITY.ENTITY_INDEX, vktIndexName)
-                    Dim vTye As Object = prinemexIndex.getVariableValue("dwAttrType")
+                    Dim vType As Object = prinemexIndex.getVariableValue("dwAttrType")
 
                     Dim vCount As Integer = 0
 
@@ -1345,7 +1345,7 @@ Public Class Prinemex_alt
                                 'create new array with one more item...
                                 ReDim Preserve arrNewValues(vCount)
                                 'create new/convert vectorvalues
-                                arrNewValues(vCount) = Helpers.ConvertVectorType(vTye, CStr(vlinkval))
+                                arrNewValues(vCount) = Helpers.ConvertVectorType(vType, CStr(vlinkval))
                                 'increment index
                                 vCount = vCount + 1
                             End If
