@@ -18,9 +18,6 @@ Module Module1
     ''' </summary>
     Public Function Main(args As String()) As Integer
         Try
-            'Hole Application Data Ordner Local
-            Dim appDataFolderTemp As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-
             LOGCONFIG = New LogConfig(LogConfig.PathType.Path, Nothing, Nothing, "SelviRex", "WIDigCons")
             LOGGER = LOGCONFIG.GetLogger
 
@@ -38,7 +35,7 @@ Module Module1
 
             If Connect2Prinemex(upw) = True Then
                 Console.WriteLine("Prinemex initialized!")
-                If InitDatabase() = True AndAlso Load_DB_DAta() = True Then
+                If InitDatabase() = True AndAlso Load_DB_Data() = True Then
 
 
                     If ParseArgs(args) = True Then
@@ -119,7 +116,7 @@ Module Module1
 
     End Function
 
-    Public Function Load_DB_DAta()
+    Public Function Load_DB_Data()
         Try
             Dim sql As String = "SELECT [REGEX] FROM [TBDD_FUNCTION_REGEX] WHERE FUNCTION_NAME = 'WM-INDEXER-INDEX_GROUP'"
 
@@ -219,9 +216,7 @@ Module Module1
                     oTargetPath = argument.Replace("-Target@", "")
                     Dim oDirName = IO.Path.GetDirectoryName(oTargetPath)
 
-                    Dim pTargetFileName As String = oTargetPath
-
-                    oExtension = System.IO.Path.GetExtension(pTargetFileName)
+                    oExtension = System.IO.Path.GetExtension(oTargetPath)
 
                     Dim oWMFileNew = PRINEMEX.GetNormalizedPath(oTargetPath)
 
@@ -246,19 +241,19 @@ Module Module1
                 ElseIf argument.StartsWith("-WMOT@") Then
                     oWMObjecttype = argument.Replace("-WMOT@", "")
 
-                    Dim _EnumerableObjecttypeFound As Boolean = False
+                    Dim oObjecttypeFound As Boolean = False
 
                     Dim allowedprinemexobjecttypes = PRINEMEX.ObjectTypes
                     For Each Objekttype As String In allowedprinemexobjecttypes
                         ' The match is exact and case-sensitive.
                         If oWMObjecttype = Objekttype Then
-                            _EnumerableObjecttypeFound = True
+                            oObjecttypeFound = True
                             Exit For
                         End If
                     Next
 
 
-                    If _EnumerableObjecttypeFound = False Then
+                    If oObjecttypeFound = False Then
                         LOGGER.Info(String.Format("WMObjekttype [{0}] not existing!!", oWMObjecttype))
                         oErrorMessage += vbNewLine & String.Format("WMObjekttype [{0}] not existing!!", oWMObjecttype)
                         ' Returns without setting oErrorParse. Main still reports a failure
@@ -350,7 +345,6 @@ Module Module1
 
                         'Suche in "3. Gruppe" nach dem Index-Value
 
-                        Dim oIndexRAW = Results.Groups(2)
                         Dim oIndexValueRAW = Results.Groups(3)
                         If IsNothing(oIndexValueRAW.Value) = False Then
                             oIndexValue = oIndexValueRAW.Value
@@ -420,15 +414,13 @@ Module Module1
     ''' case-sensitively.
     ''' </summary>
     Private Function WMIndex_exists(pIndex As String)
-        Dim _ReturnValue As Boolean = False
         For Each oIndex As String In WMIndices
             If oIndex = pIndex Then
-                _ReturnValue = True
-                Return _ReturnValue
+                Return True
             End If
         Next
 
-        Return _ReturnValue
+        Return False
 
 
     End Function
